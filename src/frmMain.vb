@@ -1,6 +1,6 @@
-Imports Apowersoft.CommUtilities
+Imports Zenvitor.CommUtilities
 
-Imports ApowersoftPDFUtils
+Imports ZenvitorPDFUtils
 
 Public Class frmMain
     Private ReadOnly m_browser As CefSharp.WinForms.ChromiumWebBrowser = Nothing
@@ -498,7 +498,7 @@ Public Class frmMain
                         .PageRange = "1",
                         .ConvertPriority = enumConvertPriority.AccurateFirstFailedDirect
                     }
-                    Dim pdfDirectResult = ApowersoftPDFUtils.Processors.PdfToImage.Instance.Convert(pdfDirectOptions, AddressOf OnProgress, AddressOf OnDebug, Nothing)
+                    Dim pdfDirectResult = ZenvitorPDFUtils.Processors.PdfToImage.Instance.Convert(pdfDirectOptions, AddressOf OnProgress, AddressOf OnDebug, Nothing)
                     If pdfDirectResult.State = EnumState.OK Then
                         Return GetImageThumbnailBase64(CStr(pdfDirectResult.OutputFiles.FirstOrDefault(Function(f)
                                                                                                              If TypeOf f Is Processors.FileMetaInfo Then
@@ -730,7 +730,7 @@ Public Class frmMain
                 Case "submit-feedback"
                     Me.Invoke(Sub()
                                   Feedback.ContactEmail = PassportHelper.UserEmail
-                                  For Each f As IO.FileInfo In New IO.DirectoryInfo(Apowersoft.CommUtilities.Config.UserAppLogDir).EnumerateFiles("*", IO.SearchOption.AllDirectories)
+                                  For Each f As IO.FileInfo In New IO.DirectoryInfo(Zenvitor.CommUtilities.Config.UserAppLogDir).EnumerateFiles("*", IO.SearchOption.AllDirectories)
                                       Native.Feedback.AddLogFile(f.FullName, True)
                                   Next
                                   Native.Feedback.SubmitFeedback()

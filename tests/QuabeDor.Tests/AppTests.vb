@@ -1,0 +1,120 @@
+Imports System.Net
+Imports Newtonsoft.Json.Linq
+
+''' <summary>
+''' The program's start, settings, counters and downloads, through AppObject.invokeApp.
+''' </summary>
+<Collection("App")>
+Public Class AppTests
+    Private ReadOnly m_app As AppFixture
+
+    Public Sub New(app As AppFixture)
+        m_app = app
+    End Sub
+
+    <Fact>
+    Public Sub StartBuildsTheBorderlessWindowWithAppObjectRegistered()
+        Assert.Equal(FormBorderStyle.None, m_app.Form.FormBorderStyle)
+        Dim response = CefSharp.WebBrowserExtensions.EvaluateScriptAsync(m_app.Browser, "AppObject")
+        Assert.True(response.Wait(5000))
+        Assert.NotNull(response.Result.Result)
+    End Sub
+
+    <Fact>
+    Public Sub SetConfigIsReadBackAndLanguageChangeReachesAppInfo()
+        Dim answer = m_app.Invoke("set-config", New With {.key = "ConvertPriority", .value = "speed"})("data")
+        Assert.True(CBool(answer("result")))
+        Assert.Equal("speed", CStr(m_app.Invoke("get-config", New With {.key = "ConvertPriority"})("data")("value")))
+        m_app.Invoke("set-config", New With {.key = "ConvertPriority", .value = "quality"})
+
+        m_app.Invoke("set-config", New With {.key = "Language", .value = "French"})
+        Try
+            Assert.Equal("fr", CStr(m_app.Invoke("get-app-info")("data")("app_info")("language_code")))
+        Finally
+            m_app.Invoke("set-config", New With {.key = "Language", .value = "English"})
+        End Try
+        Assert.Equal("en", CStr(m_app.Invoke("get-app-info")("data")("app_info")("language_code")))
+    End Sub
+
+    <Fact>
+    Public Sub EmptyOutputFolderFallsBackToTheDefaultFolder()
+        m_app.Invoke("set-config", New With {.key = "OutputFolder", .value = ""})
+        Dim folder = CStr(m_app.Invoke("get-config", New With {.key = "OutputFolder"})("data")("value"))
+        Assert.StartsWith(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), folder)
+        Assert.True(IO.Directory.Exists(folder))
+    End Sub
+
+    <Fact>
+    Public Sub AddTaskCountIsCountedInUserInfo()
+        Dim before = CInt(m_app.Invoke("get-app-info")("data")("user_info")("run_task_count_ocr_txt"))
+        m_app.Invoke("add-task-count", New With {.name = "ocr_txt"})
+        Dim userInfo = m_app.Invoke("get-app-info")("data")("user_info")
+        Assert.Equal(before + 1, CInt(userInfo("run_task_count_ocr_txt")))
+        Assert.False(CBool(userInfo("is_logged")))
+        Assert.True(CBool(userInfo("is_expired")))
+    End Sub
+
+    ''' <summary>
+    ''' Serves 64 KB at /file on a loopback port, and at /slow 1 KB then nothing for ten seconds.
+    ''' </summary>
+    Private Shared Function Serve() As String
+        Dim port = New Sockets.TcpListener(IPAddress.Loopback, 0)
+        port.Start()
+        Dim prefix = $"http://127.0.0.1:{CType(port.LocalEndpoint, IPEndPoint).Port}/"
+        port.Stop()
+        Dim listener As New HttpListener()
+        listener.Prefixes.Add(prefix)
+        listener.Start()
+        Threading.Tasks.Task.Run(Sub()
+                                     While listener.IsListening
+                                         Dim context = listener.GetContext()
+                                         Threading.Tasks.Task.Run(Sub()
+                                                                      Try
+                                                                          Dim slow = context.Request.Url.AbsolutePath = "/slow"
+                                                                          context.Response.ContentLength64 = 65536
+                                                                          context.Response.OutputStream.Write(New Byte(If(slow, 1023, 65535)) {}, 0, If(slow, 1024, 65536))
+                                                                          If slow Then Threading.Thread.Sleep(10000)
+                                                                          context.Response.Close()
+                                                                      Catch ex As Exception
+                                                                      End Try
+                                                                  End Sub)
+                                     End While
+                                 End Sub)
+        Return prefix
+    End Function
+
+    Private Function WaitDownload(taskId As String) As JToken
+        Dim status As JToken = Nothing
+        For i = 1 To 100
+            status = m_app.Invoke("query-download", New With {.task_id = taskId})("data")
+            If {"finished", "failed"}.Contains(CStr(status("state_desc")).ToLower()) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return status
+    End Function
+
+    <Fact>
+    Public Sub DownloadsFinishInsideTheOutputFolderOnly()
+        Dim server = Serve()
+        Dim name = Guid.NewGuid().ToString("N") & ".bin"
+        m_app.Invoke("start-download", New With {.task_id = name, .url = server & "file", .filename = name})
+        Dim status = WaitDownload(name)
+        Assert.Equal("finished", CStr(status("state_desc")).ToLower())
+        Assert.Equal(IO.Path.Combine(Config.OutputFolder, name), CStr(status("file")))
+        Assert.Equal(65536L, New IO.FileInfo(CStr(status("file"))).Length)
+
+        m_app.Invoke("start-download", New With {.task_id = "outside", .url = server & "file", .filename = "../" & name})
+        Assert.Equal("failed", CStr(WaitDownload("outside")("state_desc")).ToLower())
+        Assert.False(IO.File.Exists(IO.Path.Combine(Config.OutputFolder, "..", name)))
+    End Sub
+
+    <Fact>
+    Public Sub StopDownloadCancelsItAsFailed()
+        Dim name = Guid.NewGuid().ToString("N") & ".bin"
+        m_app.Invoke("start-download", New With {.task_id = name, .url = Serve() & "slow", .filename = name})
+        Threading.Thread.Sleep(500)
+        m_app.Invoke("stop-download", New With {.task_id = name})
+        Assert.Equal("failed", CStr(WaitDownload(name)("state_desc")).ToLower())
+        Assert.False(IO.File.Exists(IO.Path.Combine(Config.OutputFolder, name)))
+    End Sub
+End Class
