@@ -258,7 +258,7 @@ Public Class FileManager
         Try
             If (acceptFilters IsNot Nothing AndAlso acceptFilters.Count > 0) Then
                 Dim filters = New List(Of String)
-                For Each filter In acceptFilters
+                For Each filter As String In acceptFilters
                     f = filter
                     filters.Add(String.Format("*{0}", filter))
                 Next

@@ -29,16 +29,15 @@ Public Class PassportHelper
     }
     End Function
     Private Shared Function GetCommUrlInfo() As CommUrlInfo
-        With Config.AppInfo
-            Return New CommUrlInfo() With {
-                .Home = .ProductUrl,
-                .Order = .StoreUrl,
-                .Renew = .StoreUrl,
-                .Forum = .ForumUrl,
-                .FAQ = .FAQUrl,
-                .Support = .SupportUrl
-            }
-        End With
+        Dim info = Config.AppInfo
+        Return New CommUrlInfo() With {
+            .Home = info.ProductUrl,
+            .Order = info.StoreUrl,
+            .Renew = info.StoreUrl,
+            .Forum = info.ForumUrl,
+            .FAQ = info.FAQUrl,
+            .Support = info.SupportUrl
+        }
     End Function
     Private Shared Function GetCommWindowNativeInfo(ByVal hwnd As IntPtr) As Native.CommWindowInfo
         Return New Native.CommWindowInfo() With {
@@ -47,29 +46,27 @@ Public Class PassportHelper
         }
     End Function
     Private Shared Function GetCommAppNativeInfo() As Native.CommAppInfo
-        With Config.AppInfo
-            Return New Native.CommAppInfo() With {
-                .AppID = .ID,
-                .AppType = Config.AppType,
-                .AppVersion = Config.AppVersion,
-                .Language = Config.AppLanguage,
-                .Name = CommProduct.GetProductIdentify(.ID),
-                .LocalizedName = .Name,
-                .CommGuid = CommInfo.AppInfo.GUID
-            }
-        End With
+        Dim info = Config.AppInfo
+        Return New Native.CommAppInfo() With {
+            .AppID = info.ID,
+            .AppType = Config.AppType,
+            .AppVersion = Config.AppVersion,
+            .Language = Config.AppLanguage,
+            .Name = CommProduct.GetProductIdentify(info.ID),
+            .LocalizedName = info.Name,
+            .CommGuid = CommInfo.AppInfo.GUID
+        }
     End Function
     Private Shared Function GetCommProductNativeInfo() As Native.CommProductInfo
-        With Config.AppInfo
-            Return New Native.CommProductInfo() With {
-                .HomeUrl = .HomeUrl,
-                .ProductUrl = .ProductUrl,
-                .ForumUrl = .ForumUrl,
-                .FAQUrl = .FAQUrl,
-                .SupportUrl = .SupportUrl,
-                .StoreUrl = .StoreUrl
-            }
-        End With
+        Dim info = Config.AppInfo
+        Return New Native.CommProductInfo() With {
+            .HomeUrl = info.HomeUrl,
+            .ProductUrl = info.ProductUrl,
+            .ForumUrl = info.ForumUrl,
+            .FAQUrl = info.FAQUrl,
+            .SupportUrl = info.SupportUrl,
+            .StoreUrl = info.StoreUrl
+        }
 
     End Function
 
