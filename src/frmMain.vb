@@ -108,6 +108,10 @@ Public Class frmMain
             Me.m_browser.DialogHandler = dialogHandler
             Dim dragHandler As CEF.DragDropHandler = New CEF.DragDropHandler(AddressOf DragDropCallback)
             Me.m_browser.DragHandler = dragHandler
+            Me.m_browser.KeyboardHandler = New CEF.KeyboardHandler(Function()
+                                                                      Utils.OpenFile(CommInfo.UrlInfo.FAQ)
+                                                                      Return True
+                                                                  End Function)
             Me.m_browser.AllowDrop = True
             Me.m_browser.Dock = DockStyle.Fill
             Me.Controls.Add(Me.m_browser)

@@ -198,11 +198,12 @@ Namespace Zenvitor.CommUtilities
         End Function
 
         ''' <summary>
-        ''' Opens a file, folder or URL with the desktop's handler; False when none could.
+        ''' Opens a file, folder or URL with the desktop's handler (xdg-open: Mono shell-opens
+        ''' programs only); False when it could not start.
         ''' </summary>
         Public Shared Function OpenFile(file As String) As Boolean
             Try
-                Process.Start(file)
+                Process.Start("xdg-open", """" & file & """")
                 Return True
             Catch ex As Exception
                 Return False
