@@ -65,27 +65,32 @@ Public Class AppTests
         Dim listener As New HttpListener()
         listener.Prefixes.Add(prefix)
         listener.Start()
-        Threading.Tasks.Task.Run(Sub()
-                                     While listener.IsListening
-                                         Dim context = listener.GetContext()
-                                         Threading.Tasks.Task.Run(Sub()
-                                                                      Try
-                                                                          Dim slow = context.Request.Url.AbsolutePath = "/slow"
-                                                                          context.Response.ContentLength64 = 65536
-                                                                          context.Response.OutputStream.Write(New Byte(If(slow, 1023, 65535)) {}, 0, If(slow, 1024, 65536))
-                                                                          If slow Then Threading.Thread.Sleep(10000)
-                                                                          context.Response.Close()
-                                                                      Catch ex As Exception
-                                                                      End Try
-                                                                  End Sub)
-                                     End While
-                                 End Sub)
+        ' Threads of its own, not the pool's: a blocked pool would hold back WebClient's events.
+        Dim accepting As New Threading.Thread(Sub()
+                                                  While listener.IsListening
+                                                      Dim context = listener.GetContext()
+                                                      Dim worker As New Threading.Thread(Sub() Respond(context)) With {.IsBackground = True}
+                                                      worker.Start()
+                                                  End While
+                                              End Sub) With {.IsBackground = True}
+        accepting.Start()
         Return prefix
     End Function
 
+    Private Shared Sub Respond(context As HttpListenerContext)
+        Try
+            Dim slow = context.Request.Url.AbsolutePath = "/slow"
+            context.Response.ContentLength64 = 65536
+            context.Response.OutputStream.Write(New Byte(If(slow, 1023, 65535)) {}, 0, If(slow, 1024, 65536))
+            If slow Then Threading.Thread.Sleep(10000)
+            context.Response.Close()
+        Catch ex As Exception
+        End Try
+    End Sub
+
     Private Function WaitDownload(taskId As String) As JToken
         Dim status As JToken = Nothing
-        For i = 1 To 100
+        For i = 1 To 300
             status = m_app.Invoke("query-download", New With {.task_id = taskId})("data")
             If {"finished", "failed"}.Contains(CStr(status("state_desc")).ToLower()) Then Exit For
             Threading.Thread.Sleep(100)
