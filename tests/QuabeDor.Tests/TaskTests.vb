@@ -274,9 +274,12 @@ Public Class TaskTests
         Tool("img2pdf", IO.Path.Combine(m_dir, "scan-1.png"), IO.Path.Combine(m_dir, "scan-2.png"), "-o", scan)
         Assert.DoesNotContain("Bravo", PdfText(scan))
 
+        Dim counter = "run_task_count_" & If(ext = ".txt", "ocr_txt", "ocr_pdf")
+        Dim before = m_app.Invoke("get-app-info")("data")("user_info").Value(Of Integer)(counter)
         Dim out = Outputs(RunTask(action, {scan})).Single()
         Assert.Equal(ext, IO.Path.GetExtension(out))
         Assert.Contains("Bravo Charlie", If(ext = ".txt", IO.File.ReadAllText(out), PdfText(out)))
+        Assert.Equal(before + 1, m_app.Invoke("get-app-info")("data")("user_info").Value(Of Integer)(counter))
     End Sub
 
     <Fact>
