@@ -313,20 +313,29 @@ Namespace Zenvitor.CommUtilities
         ''' <summary>
         ''' Downloads url into fileName; completed gets the error (a cancel is an
         ''' OperationCanceledException) and the file name. Without keepPartial a failed download's
-        ''' file is removed.
+        ''' file is removed. Without a synchronization context WebClient posts its events to the
+        ''' thread pool, where a last progress could run after completed; none is passed on then.
         ''' </summary>
         Public Sub DownloadFileAsync(url As String, progress As Net.DownloadProgressChangedEventHandler, completed As DownloadCompletedEventHandler, useCache As Boolean, fileName As String, keepPartial As Boolean, userState As Object)
             m_client = New Net.WebClient()
             If Not useCache Then
                 m_client.CachePolicy = New Net.Cache.RequestCachePolicy(Net.Cache.RequestCacheLevel.NoCacheNoStore)
             End If
-            AddHandler m_client.DownloadProgressChanged, progress
+            Dim done = False
+            AddHandler m_client.DownloadProgressChanged, Sub(sender, e)
+                                                             SyncLock Me
+                                                                 If Not done Then progress(sender, e)
+                                                             End SyncLock
+                                                         End Sub
             AddHandler m_client.DownloadFileCompleted, Sub(sender, e)
                                                            Dim err = If(e.Cancelled, New OperationCanceledException(), e.Error)
                                                            If err IsNot Nothing AndAlso Not keepPartial Then
                                                                IO.File.Delete(fileName)
                                                            End If
-                                                           completed(Me, New DownloadCompletedEventArgs With {.Error = err, .FileName = fileName})
+                                                           SyncLock Me
+                                                               done = True
+                                                               completed(Me, New DownloadCompletedEventArgs With {.Error = err, .FileName = fileName})
+                                                           End SyncLock
                                                        End Sub
             Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(fileName)))
             m_client.DownloadFileAsync(New Uri(url), fileName, userState)
