@@ -597,7 +597,10 @@ Public Class frmMain
 
             Select Case actionName
                 Case "restart"
-                    Application.Restart()
+                    Me.Invoke(Sub()
+                                  Process.Start(Application.ExecutablePath)
+                                  Me.Close()
+                              End Sub)
                 Case "move-window"
                     If Me.WindowState <> FormWindowState.Maximized Then
                         BeginInvoke(Sub()

@@ -1,8 +1,9 @@
 ' A stand-in for CefSharp's WinForms.ChromiumWebBrowser (CefSharp is not served by NuGet and runs
 ' only on Windows). It hands the page on to Debian's chromium: the page and the files beside it
-' are served on 127.0.0.1, chromium shows them as an app window over the control, and a bridge
-' script injected into the page carries the bound objects' calls, the queued scripts, and the
-' file input, context menu and keyboard events back to the handlers set here.
+' are served on 127.0.0.1, chromium shows them in an app window made a child of the control's X
+' window (with xdotool), and a bridge script injected into the page carries the bound objects'
+' calls, the queued scripts, and the file input, context menu and keyboard events back to the
+' handlers set here; files dropped on the control reach the page as a drop.
 
 Imports System.Net
 Imports System.Text
@@ -25,6 +26,7 @@ Namespace CefSharp.WinForms
         Private m_poller As Integer = 0
         Private m_chromium As Diagnostics.Process = Nothing
         Private m_profile As String = Nothing
+        Private m_window As String = Nothing
 
         Public Property MenuHandler As IContextMenuHandler
         Public Property DialogHandler As IDialogHandler
@@ -133,8 +135,16 @@ Namespace CefSharp.WinForms
             Dim callback As New FileDialogCallback()
             OnUiThread(Function() handler.OnFileDialog(Me, Me, mode, "", "", filters, 0, callback))
             If callback.Files Is Nothing Then Return Nothing
+            Return DescribeFiles(callback.Files)
+        End Function
+
+        ''' <summary>
+        ''' Name, size and lastModified (ms since the epoch, UTC) of each file that exists, as the
+        ''' page's File objects carry them.
+        ''' </summary>
+        Private Shared Function DescribeFiles(files As IEnumerable(Of String)) As JArray
             Dim epoch As New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
-            Return New JArray(callback.Files.Select(Function(f) New IO.FileInfo(f)).Select(
+            Return New JArray(files.Where(AddressOf IO.File.Exists).Select(Function(f) New IO.FileInfo(f)).Select(
                 Function(f) New JObject From {{"name", f.Name}, {"size", f.Length},
                                              {"lastModified", CLng(Math.Floor((f.LastWriteTimeUtc - epoch).TotalMilliseconds))}}))
         End Function
@@ -158,12 +168,15 @@ Namespace CefSharp.WinForms
         End Function
 
         ''' <summary>
-        ''' Hands files dropped on the control to DragHandler.OnDragEnter (Copy, Link and Move
-        ''' offered); True when the handler refused them.
+        ''' Hands files dropped on the control at a point of its client area to
+        ''' DragHandler.OnDragEnter (Copy, Link and Move offered); unless it refused them (True),
+        ''' queues the same drop for the page at that point.
         ''' </summary>
-        Public Function DropFiles(files As IList(Of String)) As Boolean
+        Public Function DropFiles(files As IList(Of String), Optional at As Drawing.Point = Nothing) As Boolean
             Dim handler = DragHandler
-            Return handler IsNot Nothing AndAlso handler.OnDragEnter(Me, Me, New DragData(files), DragOperationsMask.Copy Or DragOperationsMask.Link Or DragOperationsMask.Move)
+            Dim refused = handler IsNot Nothing AndAlso handler.OnDragEnter(Me, Me, New DragData(files), DragOperationsMask.Copy Or DragOperationsMask.Link Or DragOperationsMask.Move)
+            If Not refused Then QueueScript($"__cefDrop({at.X}, {at.Y}, {DescribeFiles(files).ToString(Formatting.None)})")
+            Return refused
         End Function
 
         Protected Overrides Sub OnDragEnter(e As DragEventArgs)
@@ -174,7 +187,7 @@ Namespace CefSharp.WinForms
         Protected Overrides Sub OnDragDrop(e As DragEventArgs)
             MyBase.OnDragDrop(e)
             Dim files = TryCast(e.Data.GetData(DataFormats.FileDrop), String())
-            If files IsNot Nothing Then DropFiles(files)
+            If files IsNot Nothing Then DropFiles(files, PointToClient(New Drawing.Point(e.X, e.Y)))
         End Sub
 
         Private Function OnUiThread(Of T)(work As Func(Of T)) As T
@@ -193,9 +206,15 @@ Namespace CefSharp.WinForms
             StartChromium()
         End Sub
 
+        Protected Overrides Sub OnClientSizeChanged(e As EventArgs)
+            MyBase.OnClientSizeChanged(e)
+            FitChromium()
+        End Sub
+
         ''' <summary>
         ''' Once the control is shown and the page served, starts chromium (CHROMIUM, default
-        ''' chromium) with the page as an app window over the control's place on the screen.
+        ''' chromium) with the page as an app window over the control's place on the screen, and
+        ''' embeds that window when it shows.
         ''' </summary>
         Private Sub StartChromium()
             If m_chromium IsNot Nothing OrElse Not (Visible AndAlso IsHandleCreated AndAlso IsBrowserInitialized) Then Return
@@ -206,10 +225,59 @@ Namespace CefSharp.WinForms
                 m_chromium = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(
                     If(String.IsNullOrEmpty(binary), "chromium", binary),
                     $"--app={m_url} --test-type --no-sandbox --no-first-run --disable-background-networking --disable-component-update --disable-sync --user-data-dir=""{m_profile}"" --window-position={bounds.X},{bounds.Y} --window-size={bounds.Width},{bounds.Height}") With {.UseShellExecute = False})
+                Dim chromium = m_chromium, parent = Handle
+                Threading.ThreadPool.QueueUserWorkItem(Sub() Embed(chromium, parent))
             Catch ex As Exception
                 Console.Error.WriteLine("ChromiumWebBrowser: cannot start chromium: " & ex.Message)
             End Try
         End Sub
+
+        ''' <summary>
+        ''' Waits for chromium's visible window and makes it a child of the control's X window (its
+        ''' Handle under Mono's X11 driver), as CefSharp's browser window is. The window is first
+        ''' withdrawn, and a window manager then hands it back to the root before it moves.
+        ''' </summary>
+        Private Sub Embed(chromium As Diagnostics.Process, parent As IntPtr)
+            Dim window As String = Nothing
+            Do Until window IsNot Nothing OrElse chromium.HasExited
+                Threading.Thread.Sleep(200)
+                window = RunTool("xdotool", $"search --onlyvisible --pid {chromium.Id}").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).LastOrDefault()
+            Loop
+            If window Is Nothing Then Return
+            RunTool("xdotool", $"windowunmap --sync {window}")
+            For i = 1 To 50
+                If RegularExpressions.Regex.IsMatch(RunTool("xwininfo", $"-children -id {window}"), "Parent window id: \S+ \(the root window\)") Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            RunTool("xdotool", $"windowreparent {window} {parent}")
+            m_window = window
+            FitChromium()
+        End Sub
+
+        ''' <summary>
+        ''' Places the embedded window at 0,0 of the control with its client size, and maps it.
+        ''' </summary>
+        Private Sub FitChromium()
+            If m_window Is Nothing Then Return
+            Dim size = ClientSize
+            RunTool("xdotool", $"windowmove {m_window} 0 0 windowsize {m_window} {size.Width} {size.Height} windowmap {m_window}")
+        End Sub
+
+        ''' <summary>
+        ''' Runs an X tool (xdotool, xwininfo) to its end and returns what it printed.
+        ''' </summary>
+        Private Shared Function RunTool(name As String, arguments As String) As String
+            Try
+                Using tool = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(name, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                    Dim output = tool.StandardOutput.ReadToEnd()
+                    tool.WaitForExit()
+                    Return output
+                End Using
+            Catch ex As Exception
+                Console.Error.WriteLine($"ChromiumWebBrowser: cannot run {name}: {ex.Message}")
+                Return ""
+            End Try
+        End Function
 
         ''' <summary>
         ''' Ends chromium and stops serving.
@@ -319,7 +387,8 @@ Namespace CefSharp.WinForms
         ''' <summary>
         ''' Defines the bound objects (synchronous XMLHttpRequest per call), evaluates queued scripts
         ''' fetched by long poll once the page has loaded, and reports file inputs, context menus
-        ''' and keyups; a chosen file comes back as a File with its name, size and lastModified.
+        ''' and keyups; a chosen or dropped file comes back as a File with its name, size and
+        ''' lastModified, and __cefDrop fires a drop with such files at a point.
         ''' F1's keydown is stopped: it would open chromium's own help page, which CEF does not have.
         ''' </summary>
         Private Shared ReadOnly m_bridge As String = "
@@ -346,13 +415,20 @@ Namespace CefSharp.WinForms
   }
   window.addEventListener('load', poll);
   function isFile(t) { return t instanceof HTMLInputElement && t.type === 'file'; }
+  function transfer(files) {
+    var dt = new DataTransfer();
+    files.forEach(function (f) { dt.items.add(new File([new Uint8Array(f.size)], f.name, { lastModified: f.lastModified })); });
+    return dt;
+  }
+  window.__cefDrop = function (x, y, files) {
+    var target = document.elementFromPoint(x, y) || document.body;
+    target.dispatchEvent(new DragEvent('drop', { bubbles: true, cancelable: true, clientX: x, clientY: y, dataTransfer: transfer(files) }));
+  };
   function pick(input) {
     fetch('/__cef/dialog', { method: 'POST', body: JSON.stringify({ multiple: input.multiple, accept: input.accept }) })
       .then(function (r) { return r.json(); }).then(function (files) {
         if (!files) return;
-        var dt = new DataTransfer();
-        files.forEach(function (f) { dt.items.add(new File([new Uint8Array(f.size)], f.name, { lastModified: f.lastModified })); });
-        input.files = dt.files;
+        input.files = transfer(files).files;
         input.dispatchEvent(new Event('input', { bubbles: true }));
         input.dispatchEvent(new Event('change', { bubbles: true }));
       });

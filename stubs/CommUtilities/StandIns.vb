@@ -8,15 +8,63 @@ Imports System.Windows.Forms
 Namespace Zenvitor.CommUtilities
 
     ''' <summary>
-    ''' Stand-in for user32: there is no Windows API here, so these do nothing.
+    ''' Stand-in for user32: there is no Windows API here. SendMessage with WM_NCLBUTTONDOWN and
+    ''' HTCAPTION does the system's move: the window follows the pointer (read from the X server
+    ''' with libX11) on a timer of the UI thread until the left button is up; the rest do nothing.
     ''' </summary>
     Public Class Win32
+        Private Const WM_NCLBUTTONDOWN As Integer = &HA1
+        Private Const HTCAPTION As Integer = 2
+        Private Const Button1Mask As UInteger = &H100
+        Private Shared m_display As IntPtr = IntPtr.Zero
+
+        <Runtime.InteropServices.DllImport("libX11.so.6")>
+        Private Shared Function XOpenDisplay(name As IntPtr) As IntPtr
+        End Function
+
+        <Runtime.InteropServices.DllImport("libX11.so.6")>
+        Private Shared Function XDefaultRootWindow(display As IntPtr) As IntPtr
+        End Function
+
+        <Runtime.InteropServices.DllImport("libX11.so.6")>
+        Private Shared Function XQueryPointer(display As IntPtr, window As IntPtr, ByRef root As IntPtr, ByRef child As IntPtr, ByRef rootX As Integer, ByRef rootY As Integer, ByRef winX As Integer, ByRef winY As Integer, ByRef mask As UInteger) As Boolean
+        End Function
+
         Public Shared Function ReleaseCapture() As Boolean
             Return False
         End Function
 
         Public Shared Function SendMessage(hwnd As IntPtr, msg As Integer, wParam As Integer, lParam As Integer) As Integer
+            If msg <> WM_NCLBUTTONDOWN OrElse wParam <> HTCAPTION Then Return 0
+            Dim window = Control.FromHandle(hwnd)?.TopLevelControl
+            Dim grabbed As Drawing.Point, held As Boolean
+            If window Is Nothing OrElse Not QueryPointer(grabbed, held) OrElse Not held Then Return 0
+            Dim offset = New Drawing.Size(grabbed.X - window.Left, grabbed.Y - window.Top)
+            Dim timer As New Timer With {.Interval = 15}
+            AddHandler timer.Tick, Sub()
+                                       Dim pointer As Drawing.Point
+                                       If QueryPointer(pointer, held) Then window.Location = pointer - offset
+                                       If Not held Then timer.Dispose()
+                                   End Sub
+            timer.Start()
             Return 0
+        End Function
+
+        ''' <summary>
+        ''' The pointer's place on the screen and whether the left button is down, from the X server.
+        ''' </summary>
+        Private Shared Function QueryPointer(ByRef position As Drawing.Point, ByRef leftDown As Boolean) As Boolean
+            leftDown = False
+            Try
+                If m_display = IntPtr.Zero Then m_display = XOpenDisplay(IntPtr.Zero)
+                Dim root, child As IntPtr, x, y, winX, winY As Integer, mask As UInteger
+                If m_display = IntPtr.Zero OrElse Not XQueryPointer(m_display, XDefaultRootWindow(m_display), root, child, x, y, winX, winY, mask) Then Return False
+                position = New Drawing.Point(x, y)
+                leftDown = (mask And Button1Mask) <> 0
+                Return True
+            Catch ex As Exception
+                Return False
+            End Try
         End Function
     End Class
 
