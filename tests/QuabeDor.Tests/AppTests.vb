@@ -122,4 +122,33 @@ Public Class AppTests
         Assert.Equal("failed", CStr(WaitDownload(name)("state_desc")).ToLower())
         Assert.False(IO.File.Exists(IO.Path.Combine(Config.OutputFolder, name)))
     End Sub
+
+    ''' <summary>
+    ''' move-window while the left button is down: the window follows the pointer, keeping where
+    ''' it was grabbed, until the button is up; after that the pointer no longer moves it.
+    ''' </summary>
+    <Fact>
+    Public Sub MoveWindowFollowsThePointerUntilTheButtonIsUp()
+        Dim start = CType(m_app.Form.Invoke(Function() m_app.Form.Location), Drawing.Point)
+        Xdotool("mousemove 200 200 mousedown 1")
+        Try
+            m_app.Invoke("move-window")
+            m_app.Form.Invoke(Sub()
+                              End Sub)
+            For i = 1 To 10
+                Xdotool($"mousemove {200 + 20 * i} {200 + 10 * i}")
+                Threading.Thread.Sleep(30)
+            Next
+        Finally
+            Xdotool("mouseup 1")
+        End Try
+        Threading.Thread.Sleep(500)
+        Xdotool("mousemove 100 100")
+        Threading.Thread.Sleep(200)
+        Assert.Equal(start + New Drawing.Size(200, 100), CType(m_app.Form.Invoke(Function() m_app.Form.Location), Drawing.Point))
+    End Sub
+
+    Private Shared Sub Xdotool(arguments As String)
+        Process.Start("xdotool", arguments).WaitForExit()
+    End Sub
 End Class

@@ -41,13 +41,18 @@ Public Class BrowserTests
     End Sub
 
     <Fact>
-    Public Sub DroppedFileIsAddedAndResolves()
+    Public Sub DroppedFileIsAddedResolvesAndReachesThePage()
         Dim file = MakeFile()
         Dim info = New IO.FileInfo(file)
-        Assert.False(m_fixture.Browser.DropFiles({file}))
+        Assert.False(m_fixture.Browser.DropFiles({file}, New Drawing.Point(40, 30)))
         Dim dropped = New JObject From {{"name", info.Name}, {"size", info.Length},
                                         {"lastModified", New DateTimeOffset(info.LastWriteTimeUtc).ToUnixTimeMilliseconds()}}
         Assert.Equal(file, GetFileInfo(dropped)?.Value(Of String)("full_name"))
+        Dim script As String
+        Do
+            script = m_fixture.Browser.TakeScript()
+        Loop Until script Is Nothing OrElse script.Contains(info.Name)
+        Assert.Equal($"__cefDrop(40, 30, [{dropped.ToString(Newtonsoft.Json.Formatting.None)}])", script)
         IO.File.Delete(file)
     End Sub
 
