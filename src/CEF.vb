@@ -36,12 +36,7 @@ Public Class CEF
         Public Sub invokeJs(ByVal obj As Object)
             If m_browser?.IsBrowserInitialized Then
                 Dim str As String = If(TypeOf obj Is String, obj, Utils.SerializeObjectToJsonString(obj))
-                ' Backslashes are doubled first so the backslashes added by the next two
-                ' replacements are not doubled again.
-                str = str.Replace("\", "\\")
-                str = str.Replace("'", "\'")
-                ' Only CRLF pairs are replaced; a lone line feed passes through unchanged.
-                str = str.Replace(vbCrLf, "\n")
+                ' ExecuteScriptAsync escapes its string arguments itself.
                 m_browser?.ExecuteScriptAsync("InvokeJs", str)
             End If
         End Sub
@@ -117,7 +112,7 @@ Public Class CEF
         End Sub
 
         Function OnFileDialog(browserControl As IWebBrowser, browser As IBrowser, mode As CefFileDialogMode, title As String, defaultFilePath As String, acceptFilters As List(Of String), selectedAcceptFilter As Integer, callback As IFileDialogCallback) As Boolean Implements IDialogHandler.OnFileDialog
-            Dim files = m_callback(acceptFilters, CBool(mode And -1))
+            Dim files = m_callback(acceptFilters, (mode And &HFF) = CefFileDialogMode.OpenMultiple)
             If files IsNot Nothing AndAlso files.Count > 0 Then
                 callback.Continue(selectedAcceptFilter, files)
             Else

@@ -101,7 +101,7 @@ Public Class DownloadManager
                 End If
                 m_http = New Zenvitor.CommUtilities.EasyHttp()
                 m_http.DownloadFileAsync(url, Sub(ss, ee)
-                                                  UpdateStatus(ZenvitorPDFUtils.EnumState.Start, ee.ProgressPercentage)
+                                                  UpdateStatus(ZenvitorPDFUtils.EnumState.Progress, ee.ProgressPercentage)
                                               End Sub, Sub(ss, ee)
                                                            If (ee.Error Is Nothing) Then
                                                                UpdateStatus(ZenvitorPDFUtils.EnumState.Finished, 100, ee.FileName)

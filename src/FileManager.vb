@@ -236,7 +236,9 @@ Public Class FileManager
         info.CheckingTask = Threading.Tasks.Task.Factory.StartNew(
             Sub(ee)
                 Dim i = DirectCast(ee, FileInfo)
-                Dim fInfo = ZenvitorPDFUtils.Processors.FileInfo.GetInfo(i.FullName, i.Password)
+                Dim fInfo = ZenvitorPDFUtils.Processors.FileInfo.GetInfo(i.FullName, password)
+                ' A check for another password started since then, and its result is the one kept.
+                If i.Password <> password Then Return
                 i.ExtraInfo = fInfo
                 i.IsChecking = False
                 i.CheckingTask = Nothing

@@ -182,7 +182,7 @@ Public Class PassportHelper
 
     Public Shared ReadOnly Property UserEmail As String
         Get
-            Return If(IsCommNative, Native.Passport.Passport.Instance.Email, False)
+            Return If(IsCommNative, Native.Passport.Passport.Instance.Email, String.Empty)
         End Get
     End Property
     Public Shared ReadOnly Property UserIdentityToken As String

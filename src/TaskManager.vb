@@ -187,7 +187,7 @@ Public Class TaskManager
         ' Null or empty data sends nothing.
         If data IsNot Nothing AndAlso data.Count > 0 Then
             ' Milliseconds since 1970-01-01, rounded to a whole number.
-            Dim ts1 As Double = Math.Round((Now - New DateTime(1970, 1, 1)).TotalMilliseconds)
+            Dim ts1 As Double = Math.Round((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalMilliseconds)
 
             data("time") = ts1
             data("isvip") = IIf(PassportHelper.IsActivated, "true", "false")
@@ -225,8 +225,8 @@ Public Class TaskManager
         UpdateStatus(EnumState.checking, 0)
 
         Dim files As New List(Of FileMetaInfo)
-        Try
-            For Each m As FileMetaInfo In Inputs
+        For Each m As FileMetaInfo In Inputs
+            Try
                 ' Files whose type is none are not checked here. They keep whatever State they
                 ' already carry and are still added to the list.
                 If (FileInfo.GetFileType(m.FileName) <> EnumFileType.none) Then
@@ -242,12 +242,12 @@ Public Class TaskManager
                         End If
                     End If
                 End If
+            Catch ex As Exception
+                Logger.Log.e(ex)
+            End Try
 
-                files.Add(m)
-            Next
-        Catch ex As Exception
-            Logger.Log.e(ex)
-        End Try
+            files.Add(m)
+        Next
         Return files
     End Function
 

@@ -332,7 +332,7 @@ Public Class frmMain
 
     Protected Overrides Sub WndProc(ByRef m As Message)
         If m.Msg = WM_NCHITTEST Then
-            Dim pos As Point = New Point(m.LParam.ToInt32() And 65535, m.LParam.ToInt32() >> 16)
+            Dim pos As Point = New Point((m.LParam.ToInt32() << 16) >> 16, m.LParam.ToInt32() >> 16)
             pos = PointToClient(pos)
             Dim isTop As Boolean = (pos.Y < (ClientRectangle.Y + 4))
             Dim isLeft As Boolean = (pos.X < (ClientRectangle.X + 4))
@@ -482,9 +482,9 @@ Public Class frmMain
             End If
 
             Try
+                Dim tmpDir As String = IO.Path.GetTempPath()
+                Dim rawdir As String = IO.Path.Combine(tmpDir, Guid.NewGuid().ToString("N"))
                 Try
-                    Dim tmpDir As String = IO.Path.GetTempPath()
-                    Dim rawdir As String = IO.Path.Combine(tmpDir, Guid.NewGuid().ToString("N"))
                     Try
                         IO.Directory.CreateDirectory(rawdir)
                     Catch ex As Exception
@@ -504,7 +504,7 @@ Public Class frmMain
                     }
                     Dim pdfDirectResult = ZenvitorPDFUtils.Processors.PdfToImage.Instance.Convert(pdfDirectOptions, AddressOf OnProgress, AddressOf OnDebug, Nothing)
                     If pdfDirectResult.State = EnumState.OK Then
-                        Return GetImageThumbnailBase64(CStr(pdfDirectResult.OutputFiles.FirstOrDefault(Function(f)
+                        Dim output = pdfDirectResult.OutputFiles.FirstOrDefault(Function(f)
                                                                                                              If TypeOf f Is Processors.FileMetaInfo Then
                                                                                                                  Return IO.File.Exists(DirectCast(f, Processors.FileMetaInfo).FileName)
                                                                                                              ElseIf TypeOf f Is String Then
@@ -512,9 +512,13 @@ Public Class frmMain
                                                                                                              Else
                                                                                                                  Return False
                                                                                                              End If
-                                                                                                         End Function)))
+                                                                                                         End Function)
+                        Return GetImageThumbnailBase64(If(TypeOf output Is Processors.FileMetaInfo, DirectCast(output, Processors.FileMetaInfo).FileName, CStr(output)))
                     End If
                 Catch ex As Exception
+                Finally
+                    ' The thumbnail is made: the rendered page is not needed any more.
+                    IO.Directory.Delete(rawdir, True)
                 End Try
             Catch ex As Exception
             End Try

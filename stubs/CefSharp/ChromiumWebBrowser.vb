@@ -88,10 +88,12 @@ Namespace CefSharp.WinForms
         End Function
 
         ''' <summary>
-        ''' Queues methodName('arg', ...) for the page; the arguments come already escaped.
+        ''' Queues methodName('arg', ...) for the page, each argument escaped for a single-quoted
+        ''' script string.
         ''' </summary>
         Public Sub ExecuteScriptAsync(methodName As String, ParamArray args As Object())
-            QueueScript($"{methodName}({String.Join(", ", args.Select(Function(a) $"'{a}'"))})")
+            Dim quoted = args.Select(Function(a) "'" & CStr(a).Replace("\", "\\").Replace("'", "\'").Replace(vbTab, "\t").Replace(vbCr, "\r").Replace(vbLf, "\n") & "'")
+            QueueScript($"{methodName}({String.Join(", ", quoted)})")
         End Sub
 
         Private Sub ReloadPage(Optional ignoreCache As Boolean = False) Implements IBrowser.Reload

@@ -118,6 +118,7 @@ Public Class AppTests
         Dim name = Guid.NewGuid().ToString("N") & ".bin"
         m_app.Invoke("start-download", New With {.task_id = name, .url = Serve() & "slow", .filename = name})
         Threading.Thread.Sleep(500)
+        Assert.Equal("progress", CStr(m_app.Invoke("query-download", New With {.task_id = name})("data")("state_desc")).ToLower())
         m_app.Invoke("stop-download", New With {.task_id = name})
         Assert.Equal("failed", CStr(WaitDownload(name)("state_desc")).ToLower())
         Assert.False(IO.File.Exists(IO.Path.Combine(Config.OutputFolder, name)))

@@ -22,12 +22,12 @@ Public Class BrowserTests
 
     <Fact>
     Public Sub InvokeJsReachesThePageQueue()
-        m_fixture.Browser.CallRegisteredMethod("AppObject", "invokeJs", "it's done")
+        m_fixture.Browser.CallRegisteredMethod("AppObject", "invokeJs", "it's done in C:\out")
         Dim script As String
         Do
             script = m_fixture.Browser.TakeScript()
         Loop Until script Is Nothing OrElse script.Contains("it\'s done")
-        Assert.Equal("InvokeJs('it\'s done')", script)
+        Assert.Equal("InvokeJs('it\'s done in C:\\out')", script)
     End Sub
 
     <Fact>
