@@ -50,7 +50,7 @@ Public Class Config
 
     Public Shared ReadOnly Property ApiEncryptKey As String = "YOUR_API_ENCRYPT_KEY"
 
-    Public Shared Event OnLaunageChanged(lang As String)
+    Public Shared Event OnLanguageChanged(lang As String)
 
     Public Shared ReadOnly Property MinimumSize As Size
         Get
@@ -187,7 +187,7 @@ Public Class Config
         Dim i As Long = Utils.INI.WriteINI(Section, key, value, AppConfigFile)
         ' The event fires for any non-empty language, whether or not the write succeeded.
         If (key = "Language" AndAlso (Not String.IsNullOrEmpty(value))) Then
-            RaiseEvent OnLaunageChanged(value)
+            RaiseEvent OnLanguageChanged(value)
         End If
 
         Return (i <> 0)

@@ -196,7 +196,7 @@ Public Class FileManager
             Catch
             End Try
 
-            GetFileExtralInfo(info, String.Empty)
+            GetFileExtraInfo(info, String.Empty)
             ' Id format is "0-0-0-hash-lastModified". With a 0..0 range, the fallback in Get skips
             ' Dialog entries whose AddedAt is above zero.
             Return String.Format("0-0-0-{0}-{1}", info.Hash, info.LastModified)
@@ -213,7 +213,7 @@ Public Class FileManager
     ''' A check starts when no password is given or when it differs from the stored one. An empty
     ''' password always restarts the check.
     ''' </summary>
-    Private Shared Sub GetFileExtralInfo(ByRef info As FileInfo, password As String)
+    Private Shared Sub GetFileExtraInfo(ByRef info As FileInfo, password As String)
         Dim needCheck = False
         If (String.IsNullOrEmpty(password)) Then
             needCheck = True
@@ -342,7 +342,7 @@ Public Class FileManager
 
         ' A non-empty password re-runs the extra info check when it differs from the stored one.
         If (info IsNot Nothing AndAlso Not String.IsNullOrEmpty(password)) Then
-            GetFileExtralInfo(info, password)
+            GetFileExtraInfo(info, password)
         End If
 
         Return info

@@ -111,7 +111,7 @@ Public Class PassportHelper
         InitLimited()
         ' On a language change the trial messages, native app and product info, and CommInfo's
         ' app and URL info are all rebuilt in the new language.
-        AddHandler Config.OnLaunageChanged, Sub(ByVal languageName As String)
+        AddHandler Config.OnLanguageChanged, Sub(ByVal languageName As String)
                                                 Lang.CurrentLanguageName = languageName
                                                 InitLimited()
                                                 If IsCommNative Then
@@ -196,11 +196,11 @@ Public Class PassportHelper
     ''' hardware_id. Keys are fixed names, so renaming one changes what readers of this
     ''' dictionary see.
     ''' </summary>
-    Public Shared ReadOnly Property ToDictory2() As Dictionary(Of String, Object)
+    Public Shared ReadOnly Property ToDictionary() As Dictionary(Of String, Object)
         Get
-            Dim dictory As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
+            Dim userInfo As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
             If IsCommNative Then
-                dictory = New Dictionary(Of String, Object) From {
+                userInfo = New Dictionary(Of String, Object) From {
                     {"is_logged", IsLogged},
                     {"is_trial", IsExpired},
                     {"is_expired", IsExpired},
@@ -216,13 +216,13 @@ Public Class PassportHelper
                 }
                 ' These are set after the initializer, so they are added only on the native
                 ' path.
-                dictory("remain_days") = Native.Passport.Passport.Instance.RemainDays
-                dictory("expire_date") = Native.Passport.Passport.Instance.ExpireDate
+                userInfo("remain_days") = Native.Passport.Passport.Instance.RemainDays
+                userInfo("expire_date") = Native.Passport.Passport.Instance.ExpireDate
             End If
-            dictory("run_task_count_ocr_pdf") = Config.RunTaskCount("ocr_pdf")
-            dictory("run_task_count_ocr_txt") = Config.RunTaskCount("ocr_txt")
-            dictory("hardware_id") = Utils.GetOSGUID()
-            Return dictory
+            userInfo("run_task_count_ocr_pdf") = Config.RunTaskCount("ocr_pdf")
+            userInfo("run_task_count_ocr_txt") = Config.RunTaskCount("ocr_txt")
+            userInfo("hardware_id") = Utils.GetOSGUID()
+            Return userInfo
         End Get
     End Property
 

@@ -196,7 +196,7 @@ Public Class TaskManager
             ' A missing user entry or id falls back to "-1", and an empty id is mapped to "-1"
             ' below as well.
             Try
-                uid = PassportHelper.ToDictory2("user")("id")
+                uid = PassportHelper.ToDictionary("user")("id")
             Catch ex As Exception
                 uid = "-1"
             End Try
@@ -214,7 +214,7 @@ Public Class TaskManager
         End If
     End Sub
 
-    Private Sub dd(ByVal e As Object)
+    Private Sub LogDebug(ByVal e As Object)
         OnDebug(Me, e)
     End Sub
 
@@ -292,7 +292,7 @@ Public Class TaskManager
         If (Zenvitor.CommUtilities.CommInfo.AppInfo.Brand.ToLower() = "velredex") Then
             Settings.AppendAdsPage = False
         End If
-        dd($"AppActivated: {Settings.AppActivated}, AppLanguageCode: {Settings.AppLanguageCode}")
+        LogDebug($"AppActivated: {Settings.AppActivated}, AppLanguageCode: {Settings.AppLanguageCode}")
         Dim action_type = Actions.GetActionType(Me.Args.Action)
 
         Dim result = New ProcessResult

@@ -653,7 +653,7 @@ Public Class frmMain
                                                                                 Return pair
                                                                             End Function).ToDictionary(Function(pair) pair.Key, Function(pair) pair.Value),
                         .url_info = CommInfo.UrlInfo.ToDictionary(True),
-                        .user_info = PassportHelper.ToDictory2
+                        .user_info = PassportHelper.ToDictionary
                     }
                 Case "get-config"
                     Dim key = Utils.GetJsonValueFromKey(request, "key", "")
@@ -703,7 +703,7 @@ Public Class frmMain
                 Case "passport-purchase"
                     Me.Invoke(Sub()
                                   PassportHelper.DisplayInternalPurchase()
-                                  result = PassportHelper.ToDictory2
+                                  result = PassportHelper.ToDictionary
                               End Sub)
                 Case "passport-login"
                     Me.Invoke(Sub()
@@ -716,12 +716,12 @@ Public Class frmMain
                                   Else
                                       PassportHelper.DisplayPassportAccountLogin()
                                   End If
-                                  result = PassportHelper.ToDictory2
+                                  result = PassportHelper.ToDictionary
                               End Sub)
                 Case "passport-register"
                     Me.Invoke(Sub()
                                   PassportHelper.DisplayPassportAccountRegister()
-                                  result = PassportHelper.ToDictory2
+                                  result = PassportHelper.ToDictionary
                               End Sub)
                 Case "passport-message"
                     Me.Invoke(Sub()
@@ -735,7 +735,7 @@ Public Class frmMain
                                       showTopmost = True
                                   End If
                                   PassportHelper.DisplayPassportTrialReminder(showTopmost, True)
-                                  result = PassportHelper.ToDictory2
+                                  result = PassportHelper.ToDictionary
                               End Sub)
 
                 Case "submit-feedback"
