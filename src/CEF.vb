@@ -162,7 +162,7 @@ Public Class CEF
         End Function
 
         Public Function OnKeyEvent(browserControl As IWebBrowser, browser As IBrowser, type As KeyType, windowsKeyCode As Integer, nativeKeyCode As Integer, modifiers As CefEventFlags, isSystemKey As Boolean) As Boolean Implements IKeyboardHandler.OnKeyEvent
-            If type = KeyType.KeyUp AndAlso windowsKeyCode = 112 Then 'F1
+            If type = KeyType.KeyUp AndAlso windowsKeyCode = Keys.F1 Then
                 ' The callback's result tells CEF whether the key was handled.
                 Return m_callback()
             End If

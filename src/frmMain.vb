@@ -855,9 +855,7 @@ Public Class frmMain
     End Function
 
     Public Function DragDropCallback(dropFiles As IList(Of String)) As Boolean
-        Dim fileList As String
         Try
-            fileList = String.Join(", ", dropFiles.ToArray())
             For Each [file] As String In dropFiles
                 If IO.File.Exists([file]) Then
                     FileManager.Add([file], FileManager.enumAddedBy.DragDrop)
